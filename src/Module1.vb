@@ -219,7 +219,7 @@ Module Module1
 
                 If FileDlg.ShowDialog() = DialogResult.OK Then
 
-                    DBF_FileName = FileDlg.FileName
+                    DBF_FileName = Replace(FileDlg.FileName, "/", "\")
 
                     ' Jet takes the folder as its Data Source, so it is quoted here; it is
                     ' reassigned below to the bare folder with a trailing backslash.
@@ -822,11 +822,11 @@ Module Module1
 
         RegistryKey = My.Computer.Registry.CurrentUser.OpenSubKey(KeyPath, True)
 
-        ' The empty FirstUse value is only a marker, so the association prompt appears once per
-        ' user.
+        ' The FirstUse value is only a marker, so the association prompt appears once per user. It
+        ' holds one zero byte, since Mono's registry loses an empty binary value.
         If IsNothing(RegistryKey.GetValue("FirstUse")) Then
 
-            RegistryKey.SetValue("FirstUse", New Byte() {}, Microsoft.Win32.RegistryValueKind.Binary)
+            RegistryKey.SetValue("FirstUse", New Byte() {0}, Microsoft.Win32.RegistryValueKind.Binary)
 
             RegistryKey.Close()
 
