@@ -1,7 +1,7 @@
 ''' <summary>
 ''' Plays the user at the add-in's dialogs. A WinForms timer on the test's thread ticks inside each
 ''' modal loop and hands the dialog on top to the next answer; the text of each message box is
-''' kept. A dialog that comes when no answer is left is closed and kept as unexpected.
+''' kept. A dialog that no answer is left for, or that its answer does not fit, is closed and kept.
 ''' </summary>
 Friend Class User
     Implements IDisposable
@@ -23,12 +23,16 @@ Friend Class User
         Answered = Dialog
         Dim Text As Object = Dialog.GetType().GetField("msgbox_text", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance)?.GetValue(Dialog)
         If Text IsNot Nothing Then Messages.Add(Text)
-        If Answers.Count = 0 Then
-            Messages.Add("unexpected: " & Dialog.Text)
-            Dialog.Close()
-        Else
-            Answers.Dequeue()(Dialog)
-        End If
+        ' The answer runs after the tick, so that a dialog it opens is answered in turn.
+        Dialog.BeginInvoke(New MethodInvoker(
+            Sub()
+                Try
+                    Answers.Dequeue()(Dialog)
+                Catch Failure As Exception
+                    Messages.Add($"unanswered: {Dialog.Text} ({Failure.Message})")
+                    Dialog.Close()
+                End Try
+            End Sub))
     End Sub
 
     ''' <summary>Clicks the dialog's button that reads Text, such as "Yes", "No" or "Save".</summary>
@@ -36,7 +40,20 @@ Friend Class User
         Return Sub(Dialog) Controls(Dialog).OfType(Of Button)().First(Function(B) B.Text.Replace("&", "") = Text).PerformClick()
     End Function
 
-    Public Shared Function Controls(ByVal Parent As Control) As IEnumerable(Of Control)
+    ''' <summary>Saves from the save dialog, under Name when it is given, else under the name it offers.</summary>
+    Public Shared Function SaveAs(Optional ByVal Name As String = Nothing) As Action(Of Form)
+        Return Sub(Dialog)
+                   If Name IsNot Nothing Then Controls(Dialog).OfType(Of ComboBox)().First(Function(C) C.DropDownStyle = ComboBoxStyle.DropDown).Text = Name
+                   Click("Save")(Dialog)
+               End Sub
+    End Function
+
+    ''' <summary>Hands the SelectFields dialog to the test's own steps.</summary>
+    Public Shared Function Fields(ByVal Steps As Action(Of SelectFields)) As Action(Of Form)
+        Return Sub(Dialog) Steps(DirectCast(Dialog, SelectFields))
+    End Function
+
+    Private Shared Function Controls(ByVal Parent As Control) As IEnumerable(Of Control)
         Return Parent.Controls.Cast(Of Control)().SelectMany(Function(C) Controls(C).Prepend(C))
     End Function
 
