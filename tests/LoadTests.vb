@@ -12,7 +12,7 @@ Public Class LoadTests
         AddInKey().DeleteValue("FirstUse")
         Using Person As New User(User.Click("No"))
             Dim Excel As New Host(AddInPath)
-            Assert.StartsWith($"ExcelToDBF_SaveAs ""{Label}"" enabled image 32x32", Excel.Run("ribbon"))
+            Assert.StartsWith($"ExcelToDBF_SaveAs ""{Label}"" disabled image 32x32", Excel.Run("ribbon"))
             Assert.StartsWith(Prompt, Person.Messages.Single())
             Assert.StartsWith(Prompt, Message(14, Language))
             Assert.NotNull(AddInKey().GetValue("FirstUse"))

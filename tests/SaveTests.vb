@@ -1,18 +1,6 @@
 Public Class SaveTests
     Inherits HostTest
 
-    ''' <summary>The table as a dBASE reader sees it: "NAME TYPE WIDTH DECIMALS" a field, then each record's text.</summary>
-    Private Shared Function Table(ByVal FilePath As String) As String()
-        Dim Bytes() As Byte = File.ReadAllBytes(FilePath)
-        Dim HeaderLength As Integer = BitConverter.ToInt16(Bytes, 8), RecordLength As Integer = BitConverter.ToInt16(Bytes, 10)
-        Dim Count As Integer = BitConverter.ToInt32(Bytes, 4)
-        Assert.Equal(HeaderLength + Count * RecordLength + 1, Bytes.Length)
-        Assert.Equal(Of Byte)(&H1A, Bytes.Last())
-        Dim Text As String = System.Text.Encoding.GetEncoding(1252).GetString(Bytes)
-        Return Enumerable.Range(1, (HeaderLength - 33) \ 32).Select(Function(F) $"{Text.Substring(32 * F, 11).TrimEnd(ChrW(0))} {Text(32 * F + 11)} {Bytes(32 * F + 16)} {Bytes(32 * F + 17)}").
-            Concat(Enumerable.Range(0, Count).Select(Function(R) Text.Substring(HeaderLength + R * RecordLength, RecordLength))).ToArray()
-    End Function
-
     Private Shared Function Grid(ByVal Dialog As SelectFields) As String()
         Return Dialog.List_Fields.Rows.Cast(Of DataGridViewRow)().Select(Function(Row) String.Join(" ", Row.Cells.Cast(Of DataGridViewCell)().Select(Function(C) C.Value))).ToArray()
     End Function

@@ -21,6 +21,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         Public Event WorkbookOpen(ByVal Wb As Workbook)
         Public Event WorkbookBeforeClose(ByVal Wb As Workbook, ByRef Cancel As Boolean)
+        Public Event SheetChange(ByVal Sh As Object, ByVal Target As Range)
 
         ''' <summary>The workbook opened last among those still open.</summary>
         Public ReadOnly Property ActiveWorkbook As Workbook
@@ -39,9 +40,14 @@ Namespace Microsoft.Office.Interop.Excel
             Return Cancel
         End Function
 
+        Friend Sub RaiseSheetChange(ByVal Sh As Worksheet, ByVal Target As Range)
+            RaiseEvent SheetChange(Sh, Target)
+        End Sub
+
     End Class
 
     Public Class Workbooks
+        Implements IEnumerable
 
         Friend ReadOnly List As New List(Of Workbook)
         Private ReadOnly Application As Application
@@ -55,6 +61,10 @@ Namespace Microsoft.Office.Interop.Excel
                 Return List.Count
             End Get
         End Property
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return List.GetEnumerator()
+        End Function
 
         Default Public ReadOnly Property Item(ByVal Index As Integer) As Workbook
             Get
@@ -77,25 +87,26 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Name As String
         Public ReadOnly Path As String
         Friend ReadOnly Application As Application
-        Private ReadOnly Sheet As Worksheet
+        Public ReadOnly Worksheets As New List(Of Worksheet)
 
         Friend Sub New(ByVal Application As Application, ByVal Filename As String)
             Me.Application = Application
             Filename = IO.Path.GetFullPath(Filename)
             Name = IO.Path.GetFileName(Filename)
             Path = Replace(IO.Path.GetDirectoryName(Filename), "/", "\")
-            Sheet = New Worksheet(IO.Path.GetFileNameWithoutExtension(Filename))
+            Dim Sheet As New Worksheet(Me, IO.Path.GetFileNameWithoutExtension(Filename))
+            Worksheets.Add(Sheet)
             Dim Rows As List(Of Object()) = If(LCase(IO.Path.GetExtension(Filename)) = ".dbf", ReadDbf(Filename), ReadCsv(Filename))
             For Row As Integer = 1 To Rows.Count
                 For Column As Integer = 1 To Rows(Row - 1).Length
-                    Sheet.Cells(Row, Column).Value = Rows(Row - 1)(Column - 1)
+                    If Rows(Row - 1)(Column - 1) IsNot Nothing Then Sheet.Values((Row, Column)) = Rows(Row - 1)(Column - 1)
                 Next
             Next
         End Sub
 
         Public ReadOnly Property ActiveSheet As Object
             Get
-                Return Sheet
+                Return Worksheets(0)
             End Get
         End Property
 
@@ -108,7 +119,7 @@ Namespace Microsoft.Office.Interop.Excel
 
         ''' <summary>Excel's own save: the sheet as comma-separated text, in the workbook's file.</summary>
         Public Sub Save()
-            File.WriteAllText(Path & "\" & Name, Sheet.ToString())
+            File.WriteAllText(Path & "\" & Name, ActiveSheet.ToString())
         End Sub
 
         Private Shared Function ReadCsv(ByVal Filename As String) As List(Of Object())
@@ -153,9 +164,11 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Worksheet
 
         Public ReadOnly Name As String
+        Public ReadOnly Parent As Workbook
         Friend ReadOnly Values As New Dictionary(Of (Integer, Integer), Object)
 
-        Friend Sub New(ByVal Name As String)
+        Friend Sub New(ByVal Parent As Workbook, ByVal Name As String)
+            Me.Parent = Parent
             Me.Name = Name
         End Sub
 
@@ -230,6 +243,7 @@ Namespace Microsoft.Office.Interop.Excel
                 Else
                     Sheet.Values((Row, Column)) = NewValue
                 End If
+                Sheet.Parent.Application.RaiseSheetChange(Sheet, Me)
             End Set
         End Property
 
