@@ -46,6 +46,11 @@ Public MustInherit Class HostTest
             Concat(Enumerable.Range(0, Count).Select(Function(R) Text.Substring(HeaderLength + R * RecordLength, RecordLength))).ToArray()
     End Function
 
+    ''' <summary>The rows of the SelectFields dialog: name, type, chars and decimals.</summary>
+    Protected Shared Function Grid(ByVal Dialog As SelectFields) As String()
+        Return Dialog.List_Fields.Rows.Cast(Of DataGridViewRow)().Select(Function(Row) String.Join(" ", Row.Cells.Cast(Of DataGridViewCell)().Select(Function(C) C.Value))).ToArray()
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If FirstUse Is Nothing Then AddInKey().DeleteValue("FirstUse", False) Else AddInKey().SetValue("FirstUse", FirstUse)
         Thread.CurrentThread.CurrentUICulture = Culture

@@ -1,24 +1,31 @@
 Public Class SaveTests
     Inherits HostTest
 
-    Private Shared Function Grid(ByVal Dialog As SelectFields) As String()
-        Return Dialog.List_Fields.Rows.Cast(Of DataGridViewRow)().Select(Function(Row) String.Join(" ", Row.Cells.Cast(Of DataGridViewCell)().Select(Function(C) C.Value))).ToArray()
+    ''' <summary>
+    ''' Clicks Save Sheet as DBF IV, answers Yes and the save dialog as offered, and gives the rows
+    ''' that SelectFields shows before Finish ends it.
+    ''' </summary>
+    Private Shared Function SaveShowing(ByVal Excel As Host, ByVal Finish As Action(Of SelectFields)) As String()
+        Dim Shown() As String = Nothing
+        Using Person As New User(User.Click("Yes"), User.SaveAs(), User.Fields(
+                                 Sub(Dialog)
+                                     Shown = Grid(Dialog)
+                                     Finish(Dialog)
+                                 End Sub))
+            Excel.Click("ExcelToDBF_SaveAs")
+            Assert.Equal({Message(1, 1)}, Person.Messages)
+        End Using
+        Return Shown
     End Function
 
     <Fact>
     Public Sub SaveSheetAsDbfWritesTheTableAndOpensIt()
         Dim Excel As New Host(AddInPath)
         Excel.Run("open " & Csv("data.csv", "Name,Amount,Empty,Note", "alpha,2.5,,x", "beta,3.125,,", "gamma,7,,longer text"))
-        Dim Shown() As String = Nothing
-        Using Person As New User(User.Click("Yes"), User.SaveAs(), User.Fields(
-                                 Sub(Dialog)
-                                     Shown = Grid(Dialog)
-                                     Dialog.List_Fields.Rows(3).Cells(2).Value = "20"
-                                     Dialog.Button1.PerformClick()
-                                 End Sub))
-            Excel.Click("ExcelToDBF_SaveAs")
-            Assert.Equal({Message(1, 1)}, Person.Messages)
-        End Using
+        Dim Shown() As String = SaveShowing(Excel, Sub(Dialog)
+                                                       Dialog.List_Fields.Rows(3).Cells(2).Value = "20"
+                                                       Dialog.Button1.PerformClick()
+                                                   End Sub)
         Assert.Equal({"Name Char 5 ", "Amount Numeric  3", "Empty Char 1 ", "Note Char 11 "}, Shown)
         Assert.Equal({"NAME C 5 0", "AMOUNT N 20 3", "EMPTY C 1 0", "NOTE C 20 0",
                       " alpha               2.500 x                   ",
@@ -34,14 +41,7 @@ Public Class SaveTests
         Excel.Application.DecimalSeparator = ","
         Dim LongText As New String("z"c, 300)
         Excel.Run("open " & Csv("rules.csv", "Net Sales % of total,Category01,Category02,Long", "1.5,,,a", "12abc,x,," & LongText, ",3.5,,", "2.25,,,"))
-        Dim Shown() As String = Nothing
-        Using Person As New User(User.Click("Yes"), User.SaveAs(), User.Fields(
-                                 Sub(Dialog)
-                                     Shown = Grid(Dialog)
-                                     Dialog.Button1.PerformClick()
-                                 End Sub))
-            Excel.Click("ExcelToDBF_SaveAs")
-        End Using
+        Dim Shown() As String = SaveShowing(Excel, Sub(Dialog) Dialog.Button1.PerformClick())
         Assert.Equal({"NetSalesof Numeric  2", "Category01 Char 3 ", "Category02 Char 1 ", "Long Char 254 "}, Shown)
         Dim Written() As String = Table(Path.Combine(Folder, "rules.dbf"))
         Assert.Equal({"NETSALESOF N 20 2", "CATEGORY01 C 3 0", "CATEGORY02 C 1 0", "LONG C 254 0"}, Written.Take(4))
@@ -50,14 +50,7 @@ Public Class SaveTests
         Assert.Equal(LongText.Substring(0, 254), Written(5).Substring(25))
 
         Excel.Run("open " & Csv("headings.csv", "Code,Description"))
-        Using Person As New User(User.Click("Yes"), User.SaveAs(), User.Fields(
-                                 Sub(Dialog)
-                                     Shown = Grid(Dialog)
-                                     Dialog.Button2.PerformClick()
-                                 End Sub))
-            Excel.Click("ExcelToDBF_SaveAs")
-        End Using
-        Assert.Equal({"Code Char 4 ", "Descriptio Char 11 "}, Shown)
+        Assert.Equal({"Code Char 4 ", "Descriptio Char 11 "}, SaveShowing(Excel, Sub(Dialog) Dialog.Button2.PerformClick()))
     End Sub
 
     <Fact>

@@ -1,11 +1,6 @@
 Public Class SelectFieldsTests
     Inherits HostTest
 
-    Private Shared Function Grid(ByVal Dialog As SelectFields) As String
-        Return String.Join("|", Dialog.List_Fields.Rows.Cast(Of DataGridViewRow)().Select(
-            Function(Row) String.Join(" ", Row.Cells.Cast(Of DataGridViewCell)().Select(Function(C) C.Value))))
-    End Function
-
     ''' <summary>Sets grid cells (row, column, value) and clicks OK.</summary>
     Private Shared Function Edit(ByVal ParamArray Cells() As (Row As Integer, Column As Integer, Value As String)) As Action(Of Form)
         Return User.Fields(Sub(Dialog)
@@ -20,7 +15,7 @@ Public Class SelectFieldsTests
     Public Sub OkChecksEachRowAndTheButtonsSetEveryType()
         Dim Excel As New Host(AddInPath)
         Excel.Run("open " & Csv("prices.csv", "Code,Price", "a,1.5"))
-        Dim AllNumeric As String = Nothing, AllChar As String = Nothing, Greyed As Color
+        Dim AllNumeric() As String = Nothing, AllChar() As String = Nothing, Greyed As Color
         Using Person As New User(User.Click("Yes"), User.SaveAs(),
                                  Edit((0, 0, "ElevenChars")), User.Click("OK"),
                                  Edit((0, 0, "Code"), (0, 2, "255")), User.Click("OK"),
@@ -37,9 +32,9 @@ Public Class SelectFieldsTests
             Excel.Click("ExcelToDBF_SaveAs")
             Assert.Equal({Message(1, 1), Message(12, 1), Message(23, 1), Message(24, 1), Message(8, 1)}, Person.Messages)
         End Using
-        Assert.Equal("Code Numeric  0|co de Numeric  18", AllNumeric)
+        Assert.Equal({"Code Numeric  0", "co de Numeric  18"}, AllNumeric)
         Assert.Equal(Color.Gray, Greyed)
-        Assert.Equal("Code Char 254 |co de Char 1 ", AllChar)
+        Assert.Equal({"Code Char 254 ", "co de Char 1 "}, AllChar)
         Assert.Empty(Directory.GetFiles(Folder, "*.dbf"))
     End Sub
 
