@@ -14,9 +14,9 @@ Public Class Host
     Implements IRibbonUI
 
     Public ReadOnly Application As New Application
-    Public ReadOnly AddIn As AddInBase
-    Public ReadOnly Ribbon As IRibbonExtensibility
-    Public ReadOnly Markup As XElement
+    Private ReadOnly AddIn As AddInBase
+    Private ReadOnly Ribbon As IRibbonExtensibility
+    Private ReadOnly Markup As XElement
     Private ReadOnly Enabled As New Dictionary(Of String, Boolean)
     Private ReadOnly Images As New Dictionary(Of String, Object)
 
