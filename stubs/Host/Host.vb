@@ -2,7 +2,6 @@
 ' registers the add-in and Excel's own open command and icon as their setups would, loads the
 ' add-in in Office's order, keeps the ribbon's controls as Office draws them and runs typed
 ' commands: open FILE, set CELL VALUE, click ID, ribbon, show, quit.
-Imports System.Globalization
 Imports System.Reflection
 Imports System.Text.RegularExpressions
 Imports Microsoft.Office.Core
