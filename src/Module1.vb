@@ -937,6 +937,10 @@ Module Module1
 
             End If
 
+        Else
+
+            RegistryKey.Close()
+
         End If
 
     End Sub

@@ -149,7 +149,13 @@ Public Class SelectFields
         ComboListIndexField = DirectCast(sender, ComboBox)
 
         ' Runs while the selection changes, before the cell value is committed, so the width and
-        ' decimal cells update at once.
+        ' decimal cells update at once. The grid also fires it when it loads the reused combo box
+        ' for the next edit; a type the row already shows (a grey width cell for Numeric) leaves
+        ' the row's cells as the user edited them.
+        If (ComboListIndexField.Text = "Numeric") = (Me.List_Fields.CurrentRow.Cells(2).Style.BackColor = Color.Gray) Then
+            Exit Sub
+        End If
+
         DataGridViewActivateCell(ComboListIndexField.Text, Me.List_Fields.CurrentRow.Index())
 
     End Sub
