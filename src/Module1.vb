@@ -123,7 +123,7 @@ Module Module1
         Dim FileStream As System.IO.FileStream
         Dim Bytes() As Byte
         Dim DBF_FileName As String
-        Dim ErrorMessage As Boolean
+        Dim UniqueNames As Boolean
         Dim WB_Name As String
         Dim InitialFolder As String
         Dim Colonna As Integer
@@ -133,7 +133,7 @@ Module Module1
         Dim Rnd As Random
         Dim aValues() As Object
         Dim aFields() As Object
-        Dim NName_Field As String
+        Dim TempTableName As String
         Dim SqlString As String
         Dim WB As Excel.Workbook
         Dim WS As Excel.Worksheet
@@ -433,21 +433,21 @@ Module Module1
 
             ' The table is built under a random 8-digit name that does not already exist in the
             ' target folder, so the target file is left untouched until the new file is complete.
-            NName_Field = Rnd.Next(10000000, 99999999).ToString
+            TempTableName = Rnd.Next(10000000, 99999999).ToString
 
-            While System.IO.File.Exists(InitialFolder & NName_Field & ".DBF")
+            While System.IO.File.Exists(InitialFolder & TempTableName & ".DBF")
 
-                NName_Field = Rnd.Next(10000000, 99999999).ToString
+                TempTableName = Rnd.Next(10000000, 99999999).ToString
 
             End While
 
             ' The table is created with names cut to 8 characters; the full names, up to 10, are
             ' kept here and written straight into the file header afterwards.
-            Dim NName_Field_temp(nColumns) As String
+            Dim Full_Name_Field(nColumns) As String
 
             For Column = 1 To nColumns
 
-                NName_Field_temp(Column) = Name_Field(Column)
+                Full_Name_Field(Column) = Name_Field(Column)
 
                 Name_Field(Column) = Mid(Name_Field(Column), 1, 8)
 
@@ -458,7 +458,7 @@ Module Module1
             ' in the CREATE TABLE statement.
             Do
 
-                ErrorMessage = True
+                UniqueNames = True
 
                 For Row = 1 To nColumns - 1
 
@@ -466,7 +466,7 @@ Module Module1
 
                         If Name_Field(Row) = Name_Field(Colonna) Then
 
-                            ErrorMessage = False
+                            UniqueNames = False
 
                             Name_Field(Row) = ""
 
@@ -482,9 +482,9 @@ Module Module1
 
                 Next Row
 
-            Loop While Not ErrorMessage
+            Loop While Not UniqueNames
 
-            SqlString = "CREATE TABLE " & NName_Field & " ("
+            SqlString = "CREATE TABLE " & TempTableName & " ("
 
             For Column = 1 To nColumns
 
@@ -512,11 +512,11 @@ Module Module1
 
             For Column = 1 To nColumns
 
-                Name_Field(Column) = NName_Field_temp(Column)
+                Name_Field(Column) = Full_Name_Field(Column)
 
             Next Column
 
-            FileStream = New System.IO.FileStream(InitialFolder & NName_Field & ".DBF", IO.FileMode.Open)
+            FileStream = New System.IO.FileStream(InitialFolder & TempTableName & ".DBF", IO.FileMode.Open)
 
             ReDim Bytes(FileStream.Length - 1)
 
@@ -560,7 +560,7 @@ Module Module1
 
             Next Column
 
-            RecSet.Open(NName_Field, Conn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic)
+            RecSet.Open(TempTableName, Conn, CursorTypeEnum.adOpenDynamic, LockTypeEnum.adLockPessimistic)
 
             For Row = 2 To LR
 
@@ -684,7 +684,7 @@ Module Module1
             WB_Name = Mid(DBF_FileName, InStrRev(DBF_FileName, "\") + 1)
 
             ' Renaming the finished temporary file is the step that actually replaces the target.
-            My.Computer.FileSystem.RenameFile(InitialFolder & NName_Field & ".DBF", WB_Name)
+            My.Computer.FileSystem.RenameFile(InitialFolder & TempTableName & ".DBF", WB_Name)
 
             If Not ClosingDBF Then
 
@@ -910,13 +910,13 @@ Module Module1
 
                 ' Start regedit.exe using the StartInfo instance
 
-                Dim Exported As System.Diagnostics.Process = System.Diagnostics.Process.Start(StartInfo)
+                Dim RegEditProcess As System.Diagnostics.Process = System.Diagnostics.Process.Start(StartInfo)
 
                 Do
 
                     System.Threading.Thread.Sleep(1000)
 
-                Loop Until Exported.HasExited() = True
+                Loop Until RegEditProcess.HasExited() = True
 
                 System.IO.File.Delete(KeyPath)
 
@@ -933,7 +933,7 @@ Module Module1
                 End Try
 
                 ' &H8000000 is SHCNE_ASSOCCHANGED, telling the shell to refresh file associations.
-                ThisAddIn.SHChangeNotify(&H8000000, &H0%, 0, 0)
+                ThisAddIn.SHChangeNotify(&H8000000, 0, 0, 0)
 
             End If
 
