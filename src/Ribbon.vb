@@ -13,22 +13,22 @@ Public Class Ribbon
 
     Public Function GetCustomUI(ByVal ribbonID As String) As String _
 Implements Microsoft.Office.Core.IRibbonExtensibility.GetCustomUI
-        Dim MyRibbon As String
-        Dim x As Integer
+        Dim RibbonResource As String
+        Dim LanguageID As Integer
         ' Office asks for the ribbon markup when the add-in loads, so Language (1 English, 2
         ' Italian) is set here before any Message(n, Language) lookup in the dialog.
-        x = Globals.ThisAddIn.Application.LanguageSettings.LanguageID( _
+        LanguageID = Globals.ThisAddIn.Application.LanguageSettings.LanguageID( _
         Microsoft.Office.Core.MsoAppLanguageID.msoLanguageIDUI)
-        Select Case x
+        Select Case LanguageID
             Case 1040 ' Italian
                 Language = 2
-                MyRibbon = "ExcelToDBF.Ribbon_IT.xml"
+                RibbonResource = "ExcelToDBF.Ribbon_IT.xml"
             Case Else
                 Language = 1
-                MyRibbon = "ExcelToDBF.Ribbon.xml"
+                RibbonResource = "ExcelToDBF.Ribbon.xml"
         End Select
         ' Returns Nothing if no embedded resource has this name.
-        Return GetResourceText(MyRibbon)
+        Return GetResourceText(RibbonResource)
     End Function
 
 
